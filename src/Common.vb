@@ -47,8 +47,8 @@ Public Module Common
         Dim writer As StreamWriter
         Dim li As New List(Of Integer)
         ' The file name is appended directly, so the folder needs a trailing separator.
-        If Not strPath.EndsWith("\") Then
-            strPath = strPath & "\"
+        If Not strPath.EndsWith("/") Then
+            strPath = strPath & "/"
         End If
         If Not Directory.Exists(strPath) Then
             Directory.CreateDirectory(strPath)

@@ -181,20 +181,20 @@ Public Class PDI
         Dim dVolWet(sStn.GetLayers() - 1) As Double
         Dim dVolWilt(sStn.GetLayers() - 1) As Double
 
-        Dim strParamFileName As String = Common.MODEL_PATH & "\Misc\PDICal\" & Member & "\" & sStn.GetID() & ".csv"
-        strPDI = Common.MODEL_OUTPUT & "\" & Member & "\" & sStn.GetID() & "_PDI.csv"
-        strVSMB = Common.MODEL_OUTPUT & "\" & Member & "\" & sStn.GetID() & "_VSMB.csv"
+        Dim strParamFileName As String = Common.MODEL_PATH & "/Misc/PDICal/" & Member & "/" & sStn.GetID() & ".csv"
+        strPDI = Common.MODEL_OUTPUT & "/" & Member & "/" & sStn.GetID() & "_PDI.csv"
+        strVSMB = Common.MODEL_OUTPUT & "/" & Member & "/" & sStn.GetID() & "_VSMB.csv"
         If bWriteSPEI Then
-            strSPEI = Common.SPEI_INPUT_PATH & Member & "\" & sStn.GetID() & ".csv"
+            strSPEI = Common.SPEI_INPUT_PATH & Member & "/" & sStn.GetID() & ".csv"
         End If
 
 
         ' Without a calibration file the station is skipped and no output file is created.
         If System.IO.File.Exists(strParamFileName) Then
-            If Not System.IO.Directory.Exists(Common.MODEL_OUTPUT & "\" & Member) Then
-                System.IO.Directory.CreateDirectory(Common.MODEL_OUTPUT & "\" & Member)
+            If Not System.IO.Directory.Exists(Common.MODEL_OUTPUT & "/" & Member) Then
+                System.IO.Directory.CreateDirectory(Common.MODEL_OUTPUT & "/" & Member)
             End If
-            If Not System.IO.Directory.Exists(Common.SPEI_INPUT_PATH & "\" & Member) Then
+            If Not System.IO.Directory.Exists(Common.SPEI_INPUT_PATH & "/" & Member) Then
                 System.IO.Directory.CreateDirectory(Common.SPEI_INPUT_PATH & Member)
             End If
 

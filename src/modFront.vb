@@ -9,20 +9,16 @@ Module modFront
     Sub Main()
         MODEL_PATH = ""
         Console.WriteLine(MODEL_PATH)
-        ' CodeBase is a file URI, so the first split component is the scheme prefix and is
-        ' skipped. The last component, the executable's own folder, is dropped too. MODEL_PATH
-        ' becomes the parent of that folder, ending in a backslash that later concatenations rely
-        ' on.
-        Dim arrDirCmpnnts As String() = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).Split("\")
-        For i As Integer = 1 To arrDirCmpnnts.Length - 2
-            MODEL_PATH = MODEL_PATH + arrDirCmpnnts(i) + "\"
-        Next
-        MODEL_INPUT = MODEL_PATH + "MonthlyForecasts\" + strLastDayofProcessing + "Forecast"
-        MODEL_OUTPUT = MODEL_PATH + "Indices\PDI\" + strLastDayofProcessing
-        SPEI_INPUT_PATH = MODEL_OUTPUT + "\SPEI Input\"
+        ' MODEL_PATH becomes the absolute parent of the executable's own folder, ending in a
+        ' separator that later concatenations rely on. Paths join with "/", which Windows accepts
+        ' as well.
+        MODEL_PATH = Path.GetDirectoryName(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)) + "/"
+        MODEL_INPUT = MODEL_PATH + "MonthlyForecasts/" + strLastDayofProcessing + "Forecast"
+        MODEL_OUTPUT = MODEL_PATH + "Indices/PDI/" + strLastDayofProcessing
+        SPEI_INPUT_PATH = MODEL_OUTPUT + "/SPEI Input/"
 
-        SNOW_INPUT = MODEL_PATH + "Misc\NAISSnowMeltTable.csv"
-        INFO_FILE = "\Misc\PDI_Location_List.csv"
+        SNOW_INPUT = MODEL_PATH + "Misc/NAISSnowMeltTable.csv"
+        INFO_FILE = "/Misc/PDI_Location_List.csv"
         Console.WriteLine("Reading from: " + MODEL_INPUT)
         Console.WriteLine("Writing to: " + MODEL_OUTPUT)
         Console.WriteLine("File List: " + INFO_FILE)
@@ -134,7 +130,7 @@ Module modFront
         Dim strFiles() As String
         Dim sr As StreamReader
         'read in data
-        strInfoFilePath = MODEL_PATH & "\" & INFO_FILE
+        strInfoFilePath = MODEL_PATH & "/" & INFO_FILE
         strPath = MODEL_INPUT
         If Not Directory.Exists(strPath) Then
             MsgBox("Station data input folder could not be found.", vbCritical)
@@ -144,7 +140,7 @@ Module modFront
             ReDim strDataFilePaths(strFiles.Length - 1, 20)
 
             For L = 1 To strFiles.Length - 1
-                strDataFilePaths(L - 1, MemberStation) = MODEL_INPUT & "\" & MemberStation & "\" & strFiles(L).Split(",")(0) & ".csv"
+                strDataFilePaths(L - 1, MemberStation) = MODEL_INPUT & "/" & MemberStation & "/" & strFiles(L).Split(",")(0) & ".csv"
             Next L
             For L = 0 To strFiles.Length - 2
                 Console.WriteLine("Reading Data: " + sStn(L, MemberStation).GetID)
