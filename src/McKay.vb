@@ -12,14 +12,15 @@ Public Class McKay
     ''' Returns 0 once the table is read, and -1 without a message when the file is missing.
     ''' </summary>
     Public Function Init() As Integer
-        Dim strLines() As String
+        Dim strLines() As String, astrRow() As String
         If Not System.IO.File.Exists(Common.SNOW_INPUT) Then
             Return -1
         End If
         strLines = System.IO.File.ReadAllLines(Common.SNOW_INPUT)
         For L = 1 To strLines.Length - 1 'line 0 is the header
-            iStartDays.Add(CInt(strLines(L).Split(",")(0)))
-            dMeltFactors.Add(CDbl(strLines(L).Split(",")(1)))
+            astrRow = strLines(L).Split(",")
+            iStartDays.Add(CInt(astrRow(0)))
+            dMeltFactors.Add(CDbl(astrRow(1)))
         Next L
         Return 0
     End Function
