@@ -249,6 +249,7 @@ Public Class PDI
             End If
             dSMW(iLayer) = dSMW(iLayer) - dSMC(iLayer)
             dSMD(iLayer) = dSMW(iLayer)
+            dTotalSoilWater = dTotalSoilWater + dSMW(iLayer)
             dFNSM(iLayer) = dFNSM(iLayer) - (dMC(iLayer) + dSMC(iLayer))
             If dFNSM(iLayer) < 0.0 Then
                 dFNSM(iLayer) = 0.0
@@ -404,7 +405,8 @@ Public Class PDI
             'If any form of data is missing, exit out
             If dTMAXM.Equals(MISSING) Or dTMINM.Equals(MISSING) Or dPtday.Equals(MISSING) Then
                 MsgBox("Missing value found for " & CurrentDate.ToShortDateString & vbCr & "Exitting")
-                Exit Do
+                AbortStation(bWriteSPEI)
+                Exit Sub
             End If
 
             dSumPt = dSumPt + dPtday
@@ -759,7 +761,7 @@ Public Class PDI
                     If dMW(iSoilLayer) > dRoom Then
                         dExcessWater = (dSat(iSoilLayer) - dKC(iSoilLayer)) * dDepth(iSoilLayer)
                         dSMW(iSoilLayer) = ((dSat(iSoilLayer) * dDepth(iSoilLayer))) - dExcessWater - dSMC(iSoilLayer)
-                        dMW(iSoilLayer) = dMW(iSoilLayer) - (dRoom + dExcessWater)
+                        dMW(iSoilLayer) = dMW(iSoilLayer) - (dRoom - dExcessWater)
                     End If
                 End If
 

@@ -32,7 +32,7 @@ Public Class Station
         ReDim dTx(CInt(Date.Now.Year) - MIN_YEAR + 1, MAX_DAYS - 1)
         ReDim dTn(CInt(Date.Now.Year) - MIN_YEAR + 1, MAX_DAYS - 1)
         ReDim dPt(CInt(Date.Now.Year) - MIN_YEAR + 1, MAX_DAYS - 1)
-        For Y = 0 To CInt(Date.Now.Year) - MIN_YEAR
+        For Y = 0 To CInt(Date.Now.Year) - MIN_YEAR + 1
             For D = 0 To 365
                 dTx(Y, D) = MISSING
                 dTn(Y, D) = MISSING
@@ -264,18 +264,19 @@ Public Class Station
         Dim H0 As Double = -Math.Tan(delta) * Math.Tan(phi)
         Dim H0R As Double
         Dim QEXTR As Double
-        ' QEXTR is set only in the Else branch, so both out-of-range cases return 0.
+        ' With no sunrise (H0 > 1) H0R is 0 and QEXTR comes out 0; with no sunset (H0 < -1) H0R is
+        ' pi and the sun shines all day.
         If H0 > 1 Then
             H0R = 0.0
         ElseIf H0 < -1 Then
             H0R = Math.PI
         Else
             H0R = Math.Acos(H0)
-            QEXTR = 37.59519868530409 * EE0E * Math.Sin(phi) * Math.Sin(delta) * (H0R - Math.Tan(H0R))
-
-            ' langley to MJ/m2
-            QEXTR = QEXTR * 0.568
         End If
+        QEXTR = 37.59519868530409 * EE0E * Math.Sin(phi) * Math.Sin(delta) * (H0R - Math.Tan(H0R))
+
+        ' langley to MJ/m2
+        QEXTR = QEXTR * 0.568
         Return QEXTR
     End Function
 
@@ -354,9 +355,9 @@ Public Class Station
         dMaxHourAngle = dMaxHourAngle * (Math.PI / 180)
 
         ' 7.6394 is 24/π, turning the sunrise hour angle in radians into hours of daylight. Near
-        ' the poles around the solstices the argument leaves [-1, 1] and Math.Acos returns NaN,
-        ' which passes GetBMT's clipping because NaN < 0 is False.
-        Return 7.6394 * Math.Acos(-1 * Math.Tan(dCentralAngle) * Math.Tan(dMaxHourAngle))
+        ' the poles around the solstices the argument leaves [-1, 1]; it is held there, so the
+        ' day lasts 24 hours under the midnight sun and 0 in the polar night.
+        Return 7.6394 * Math.Acos(Math.Max(-1.0, Math.Min(1.0, -1 * Math.Tan(dCentralAngle) * Math.Tan(dMaxHourAngle))))
     End Function
 
 End Class

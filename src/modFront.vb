@@ -23,6 +23,10 @@ Module modFront
         Console.WriteLine("Writing to: " + MODEL_OUTPUT)
         Console.WriteLine("File List: " + INFO_FILE)
 
+        ' The data files write numbers with a point, so every thread reads and writes them in the
+        ' invariant culture, whatever the machine's own.
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = Globalization.CultureInfo.InvariantCulture
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         Worker()
     End Sub
 

@@ -37,7 +37,7 @@ Public Class DataRoot
             For Each strID As String In StationIDs
                 Dim sbCal As New StringBuilder("Month,Station,Alpha,Beta,Gamma,Rho,AveMoistInput,MoistInputStd,AveAbsMoistDepart,K,Kprime,AveSM,SMstd" & vbLf)
                 For iMonth = 1 To 12
-                    sbCal.Append(iMonth & "," & strID & ",0.8,0.5,0.3,0.2,50,30,20," & (1.0 + iMonth / 10) & ",1.0,100,20" & vbLf)
+                    sbCal.Append(iMonth & "," & strID & ",0.8,0.5,0,0.2,50,30,20," & (1.0 + iMonth / 10) & ",1.0,100,20" & vbLf)
                 Next
                 File.WriteAllText(Path.Combine(strCal, strID & ".csv"), sbCal.ToString())
                 Dim sbData As New StringBuilder("Date,Precip,Tmax,Tmin" & vbLf)
@@ -56,10 +56,11 @@ Public Class DataRoot
     End Sub
 
     ''' <summary>
-    ''' Copies the exe into Root/Program and starts it there; returns its exit code. Mono may wait
-    ''' up to a minute at exit for its thread pool, so the timeout is long.
+    ''' Copies the exe into Root/Program and starts it there, under the given locale if one is
+    ''' named; returns its exit code. Mono may wait up to a minute at exit for its thread pool, so
+    ''' the timeout is long.
     ''' </summary>
-    Public Function Run() As Integer
+    Public Function Run(Optional ByVal strLocale As String = Nothing) As Integer
         Dim strProgram As String = Path.Combine(Root, "Program")
         Directory.CreateDirectory(strProgram)
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EnsembleForecastPDI.exe"),
@@ -69,6 +70,9 @@ Public Class DataRoot
         psi.RedirectStandardOutput = True
         psi.RedirectStandardError = True
         psi.WorkingDirectory = Root
+        If strLocale IsNot Nothing Then
+            psi.EnvironmentVariables("LC_ALL") = strLocale
+        End If
         Using proc As Process = Process.Start(psi)
             Dim collect As DataReceivedEventHandler = Sub(s, e)
                                                           SyncLock Output

@@ -12,6 +12,8 @@ Public Class StationTests
         Assert.Equal(12.5, stn.GetPt(dDay))
         Assert.Equal(8.0, stn.GetTmax(dDay))
         Assert.Equal(-2.0, stn.GetTmin(dDay))
+        ' A day without a line reads as missing, next year's included.
+        Assert.Equal(-99.9, stn.GetPt(New Date(Date.Now.Year + 1, 6, 1)))
     End Sub
 
     <Fact>
@@ -67,6 +69,21 @@ Public Class StationTests
             Assert.Equal(0.4F, stn.GetBMT(iBMT, New Date(2018, 1, 15), 0.4F))
         Next
         Assert.True(stn.GetBMT(1, New Date(2018, 6, 21), 0.4F) > 0.4F)
+    End Sub
+
+    <Fact>
+    Public Sub AboveThePolarCircleTheSunShinesAllDayInJuneAndNotAtAllInDecember()
+        Dim stn As New Station("1000003")
+        stn.SetInfo("Polar", 75.0, -95.0)
+        stn.SetDataDay("2018-06-21,0,25,15")
+        stn.SetDataDay("2018-12-21,0,25,15")
+        Dim dJune As New Date(2018, 6, 21)
+        Assert.Equal(24.952, stn.GetSolRad(dJune), 3)
+        Assert.True(stn.GetPE(dJune, 0.0) > 0)
+        Assert.True(stn.GetBMT(1, dJune, 0.4F) > 0.4F)
+        Dim dDecember As New Date(2018, 12, 21)
+        Assert.Equal(0.0, stn.GetSolRad(dDecember))
+        Assert.Equal(0.4F, stn.GetBMT(1, dDecember, 0.4F))
     End Sub
 
 End Class
