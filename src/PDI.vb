@@ -349,7 +349,7 @@ Public Class PDI
         ' This walks back from 1 Jan 2018 to the first day of the period-0 stretch that ends 31
         ' Dec 2017. If 31 Dec is not period 0, the run starts on 1 Jan 2018. The walk needs some
         ' earlier day whose period is not 0.
-        CurrentDate = New Date(2018, 1, 1)
+        CurrentDate = New Date(Common.START_YEAR, 1, 1)
 
         'go back to the first day of the first period
         Do While iCurrentPeriod = 0
@@ -853,7 +853,7 @@ Public Class PDI
             dMoistureInput = dRain + dMeltOut
 
             ' Days before 2018 still feed the period sums but are not written.
-            If CurrentDate.Year >= 2018 Then 'save daily output
+            If CurrentDate.Year >= Common.START_YEAR Then 'save daily output
                 strLine = CurrentDate.Year & "," & CurrentDate.Month & "," & CurrentDate.Day
 
                 strLine = strLine & "," & dTMAXM.ToString("0.0")
@@ -931,16 +931,13 @@ Public Class PDI
             End If
         Next iPer
 
-        Dim dYear As Double
-
         ' This overwrites the recorded periods with a plain calendar sequence: index 0 is January
         ' 2018, so index 14 becomes month 2 (March) of 2019. Calibration lookups below depend on
         ' this.
-        For iLayer = 0 To iMonCount - 1
-            iObsMonth(iLayer) = iLayer Mod MONTHS
-            dYear = Math.Floor(iLayer / 12)
-            iObsYear(iLayer) = CInt(2018 + Int(dYear))
-        Next iLayer
+        For iPer As Integer = 0 To iMonCount - 1
+            iObsMonth(iPer) = iPer Mod MONTHS
+            iObsYear(iPer) = Common.START_YEAR + iPer \ MONTHS
+        Next iPer
 
         Dim strParamLine As String
         ' After one header row, exactly 12 month rows are read, columns 2 to 12. Strings convert
@@ -958,7 +955,7 @@ Public Class PDI
             dCCFactor(iV) = strParamLine.Split(",")(9)
             dKprime(iV) = strParamLine.Split(",")(10)
             dCalAveSM(iV) = strParamLine.Split(",")(11)
-            dSMstd(iV) = strParamLine.Split(",")(MONTHS)
+            dSMstd(iV) = strParamLine.Split(",")(12)
         Next iV
 
         Dim mAET As Double, mRecharge As Double, mRunoff As Double, mDryETLoss As Double
