@@ -29,10 +29,10 @@ Public Class Station
         ' Rows cover MIN_YEAR through next year, and columns are day of year minus one, so 31
         ' December of a leap year sits at 365. Dates outside those years raise
         ' IndexOutOfRangeException in every accessor.
-        ReDim dTx(CInt(Date.Now.Year) - MIN_YEAR + 1, MAX_DAYS - 1)
-        ReDim dTn(CInt(Date.Now.Year) - MIN_YEAR + 1, MAX_DAYS - 1)
-        ReDim dPt(CInt(Date.Now.Year) - MIN_YEAR + 1, MAX_DAYS - 1)
-        For Y = 0 To CInt(Date.Now.Year) - MIN_YEAR + 1
+        ReDim dTx(Date.Now.Year - MIN_YEAR + 1, MAX_DAYS - 1)
+        ReDim dTn(Date.Now.Year - MIN_YEAR + 1, MAX_DAYS - 1)
+        ReDim dPt(Date.Now.Year - MIN_YEAR + 1, MAX_DAYS - 1)
+        For Y = 0 To Date.Now.Year - MIN_YEAR + 1
             For D = 0 To 365
                 dTx(Y, D) = MISSING
                 dTn(Y, D) = MISSING
@@ -201,9 +201,7 @@ Public Class Station
 
 
     Function GetCorrectionFactor() As Double
-        Dim k As Double
-        k = 14.2
-        Return k
+        Return 14.2
     End Function
 
     Function GetPE(ByVal dDay As Date, ByVal dSnowIceCover As Double) As Double

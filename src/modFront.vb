@@ -261,7 +261,6 @@ Module modFront
                     aintLayerCaps(0) = CInt(astrln(4))
                 End If
                 Call stn.SetLayers(aintLayerDepths, aintLayerCaps)
-                sStn(intStn, E) = New Station(astrln(0))
                 sStn(intStn, E) = stn
                 sStn(intStn, E).SetPositionInQueue(intStn)
                 intStn += 1
