@@ -39,11 +39,11 @@ Public Module Common
         End If
     End Sub
 
-    Public Sub WriteLosterStations(ByVal sDaily As Date, ByVal bMonthlyMode As Boolean)
+    Public Sub WriteLoserStations(ByVal sDaily As Date, ByVal bMonthlyMode As Boolean)
         Dim strMode As String
         Dim iCount As Integer = 0
         Dim strPath As String = MODEL_PATH
-        Dim strLosterFile As String
+        Dim strLoserFile As String
         Dim writer As StreamWriter
         Dim li As New List(Of Integer)
         ' The file name is appended directly, so the folder needs a trailing separator.
@@ -60,11 +60,11 @@ Public Module Common
         End If
         ' The file name carries the date and mode, e.g. 4 Dec 2018 in monthly mode gives
         ' LoserStns20181204(Monthly).csv.
-        strLosterFile = strPath & "LoserStns" & sDaily.Year & sDaily.Month.ToString("00") & sDaily.Day.ToString("00") & "(" & strMode & ").csv"
-        If File.Exists(strLosterFile) Then
-            File.Delete(strLosterFile)
+        strLoserFile = strPath & "LoserStns" & sDaily.Year & sDaily.Month.ToString("00") & sDaily.Day.ToString("00") & "(" & strMode & ").csv"
+        If File.Exists(strLoserFile) Then
+            File.Delete(strLoserFile)
         End If
-        writer = New StreamWriter(New FileStream(strLosterFile, FileMode.Create))
+        writer = New StreamWriter(New FileStream(strLoserFile, FileMode.Create))
         Call writer.WriteLine("Month,Station,K_prime")
         ' Dictionary order is not defined, so months are sorted to write in ascending order. With
         ' no recorded stations, the file holds only the header.

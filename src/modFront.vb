@@ -85,7 +85,7 @@ Module modFront
                                         End If
                                     Next
                                 End Sub)
-            WriteLosterStations(dtLastDayOfProcessing, bMonthlyModel)
+            WriteLoserStations(dtLastDayOfProcessing, bMonthlyModel)
         End If
     End Sub
 
@@ -125,7 +125,7 @@ Module modFront
         End If
     End Function
 
-    Private Function ReadData(MemberStation As Integer) As Integer
+    Private Function ReadData(Member As Integer) As Integer
         Dim strLine As String
         Dim strPath As String
         Dim strInfoFilePath As String
@@ -144,17 +144,17 @@ Module modFront
             ReDim strDataFilePaths(strFiles.Length - 1, 20)
 
             For L = 1 To strFiles.Length - 1
-                strDataFilePaths(L - 1, MemberStation) = MODEL_INPUT & "/" & MemberStation & "/" & strFiles(L).Split(",")(0) & ".csv"
+                strDataFilePaths(L - 1, Member) = MODEL_INPUT & "/" & Member & "/" & strFiles(L).Split(",")(0) & ".csv"
             Next L
             For L = 0 To strFiles.Length - 2
-                Console.WriteLine("Reading Data: " + sStn(L, MemberStation).GetID)
+                Console.WriteLine("Reading Data: " + sStn(L, Member).GetID)
                 ' FileMode.Open throws when a station file is absent, and Parallel.For rethrows it
                 ' inside an AggregateException.
-                sr = New StreamReader(New FileStream(strDataFilePaths(L, MemberStation), FileMode.Open))
+                sr = New StreamReader(New FileStream(strDataFilePaths(L, Member), FileMode.Open))
                 strLine = sr.ReadLine() 'header
                 While sr.Peek >= 0
                     strLine = sr.ReadLine
-                    sStn(L, MemberStation).SetDataDay(strLine)
+                    sStn(L, Member).SetDataDay(strLine)
                 End While
                 sr.Close()
             Next L
