@@ -289,73 +289,73 @@ Public Class Station
         '   IBMT=3 FORBS
         '   IBMT=4 GRASSES
 
-        Dim dayMinimum() As Double = {0, 8.413, 10.93, 10.94, 24.38}
-        Dim dayAverage() As Double = {0, 1.005, 0.9256, 1.389, -1.14}
+        Dim dayBase() As Double = {0, 8.413, 10.93, 10.94, 24.38}
+        Dim dayLinear() As Double = {0, 1.005, 0.9256, 1.389, -1.14}
         Dim dayQuadratic() As Double = {0, 0, -0.06025, -0.08191, 0}
 
-        Dim TempAverage() As Double = {44.37, 23.64, 42.65, 42.18, 37.67}
-        Dim tempMinimum() As Double = {0.01086, -0.003512, 0.0002958, 0.0002458, 0.00006733}
-        Dim tempMaxQuadratic() As Double = {-0.000223, 0.00005026, 0, 0, 0}
-        Dim tempQuadratic() As Double = {0.009732, 0.0003666, 0.0003943, 0.00003109, 0.0003442}
-        Dim tempMinQuadratic() As Double = {-0.0002267, -0.000004282, 0, 0, 0}
+        Dim tempBase() As Double = {44.37, 23.64, 42.65, 42.18, 37.67}
+        Dim tmaxLinear() As Double = {0.01086, -0.003512, 0.0002958, 0.0002458, 0.00006733}
+        Dim tmaxQuadratic() As Double = {-0.000223, 0.00005026, 0, 0, 0}
+        Dim tminLinear() As Double = {0.009732, 0.0003666, 0.0003943, 0.00003109, 0.0003442}
+        Dim tminQuadratic() As Double = {-0.0002267, -0.000004282, 0, 0, 0}
 
         Dim TempX As Double = dTx(dDay.Year - MIN_YEAR, dDay.DayOfYear - 1) * 9 / 5 + 32    'tmax
         Dim TempN As Double = dTn(dDay.Year - MIN_YEAR, dDay.DayOfYear - 1) * 9 / 5 + 32    'tmin
 
-        Dim dMinBMT As Double
-        Dim dAveBMT As Double
-        Dim dMaxBMT As Double
+        Dim dDayFactor As Double
+        Dim dTmaxFactor As Double
+        Dim dTminFactor As Double
         Dim dayLen As Double = GetDayLength(dDay)
 
-        dMinBMT = dayAverage(iBMTs) * (dayLen - dayMinimum(iBMTs)) + dayQuadratic(iBMTs) * (dayLen - dayMinimum(iBMTs)) ^ 2
-        If dMinBMT < 0 Then
-            dMinBMT = 0
+        dDayFactor = dayLinear(iBMTs) * (dayLen - dayBase(iBMTs)) + dayQuadratic(iBMTs) * (dayLen - dayBase(iBMTs)) ^ 2
+        If dDayFactor < 0 Then
+            dDayFactor = 0
         End If
-        If iBMTs = 0 Then dMinBMT = 1.0#
+        If iBMTs = 0 Then dDayFactor = 1.0#
 
-        dAveBMT = tempMinimum(iBMTs) * (TempX - TempAverage(iBMTs)) + _
-                  tempMaxQuadratic(iBMTs) * (TempX - TempAverage(iBMTs)) ^ 2
+        dTmaxFactor = tmaxLinear(iBMTs) * (TempX - tempBase(iBMTs)) + _
+                      tmaxQuadratic(iBMTs) * (TempX - tempBase(iBMTs)) ^ 2
 
-        If dAveBMT < 0 Then
-            dAveBMT = 0
-        End If
-
-        dMaxBMT = tempQuadratic(iBMTs) * (TempN - TempAverage(iBMTs)) + _
-                  tempMinQuadratic(iBMTs) * (TempN - TempAverage(iBMTs)) ^ 2
-
-        If dMaxBMT < 0 Then
-            dMaxBMT = 0
+        If dTmaxFactor < 0 Then
+            dTmaxFactor = 0
         End If
 
-        Return CSng(sBMT + dMinBMT * (dAveBMT + dMaxBMT))
+        dTminFactor = tminLinear(iBMTs) * (TempN - tempBase(iBMTs)) + _
+                      tminQuadratic(iBMTs) * (TempN - tempBase(iBMTs)) ^ 2
+
+        If dTminFactor < 0 Then
+            dTminFactor = 0
+        End If
+
+        Return CSng(sBMT + dDayFactor * (dTmaxFactor + dTminFactor))
     End Function
 
     Private Function GetDayLength(ByVal dDay As Date) As Double
-        Dim dMaxHourAngle As Double
-        Dim dChyStyle As Double
+        Dim dDeclination As Double
+        Dim dDayAngle As Double
 
         ' latitude
-        Dim dCentralAngle As Double = dLat * Math.PI / 180
+        Dim dLatRadians As Double = dLat * Math.PI / 180
 
         ' This uses DayOfYear while GetSolRad uses DayOfYear - 1, so the two declinations are one
         ' day apart.
-        dChyStyle = 2.0# * Math.PI * dDay.DayOfYear
+        dDayAngle = 2.0# * Math.PI * dDay.DayOfYear
         If Date.IsLeapYear(dDay.Year) Then
-            dChyStyle = dChyStyle / 366
+            dDayAngle = dDayAngle / 366
         Else
-            dChyStyle = dChyStyle / 365
+            dDayAngle = dDayAngle / 365
         End If
 
         ' the sun declination
-        dMaxHourAngle = 0.39637 - 22.91326 * Math.Cos(dChyStyle) + 4.02543 * Math.Sin(dChyStyle) - 0.3872 * Math.Cos(2 * dChyStyle) + 0.05197 * Math.Sin(2 * dChyStyle) - 0.15453 * Math.Cos(3 * dChyStyle) + 0.08479 * Math.Sin(3 * dChyStyle)
+        dDeclination = 0.39637 - 22.91326 * Math.Cos(dDayAngle) + 4.02543 * Math.Sin(dDayAngle) - 0.3872 * Math.Cos(2 * dDayAngle) + 0.05197 * Math.Sin(2 * dDayAngle) - 0.15453 * Math.Cos(3 * dDayAngle) + 0.08479 * Math.Sin(3 * dDayAngle)
 
         ' convert from degree to radians
-        dMaxHourAngle = dMaxHourAngle * (Math.PI / 180)
+        dDeclination = dDeclination * (Math.PI / 180)
 
         ' 7.6394 is 24/π, turning the sunrise hour angle in radians into hours of daylight. Near
         ' the poles around the solstices the argument leaves [-1, 1]; it is held there, so the
         ' day lasts 24 hours under the midnight sun and 0 in the polar night.
-        Return 7.6394 * Math.Acos(Math.Max(-1.0, Math.Min(1.0, -1 * Math.Tan(dCentralAngle) * Math.Tan(dMaxHourAngle))))
+        Return 7.6394 * Math.Acos(Math.Max(-1.0, Math.Min(1.0, -1 * Math.Tan(dLatRadians) * Math.Tan(dDeclination))))
     End Function
 
 End Class
