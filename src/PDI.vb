@@ -160,14 +160,15 @@ Public Class PDI
         Dim dSoilTemps(SOIL_TEMP_DAYS - 1) As Double
 
         Dim dZValue As Double, dPET As Double, dRemPET As Double, dSnowWeight As Double, dSumTemp As Double, dSoilTemp As Double, dPriorSoilTemp As Double, dAveThreeDaysTemp As Double, dTotalBMT As Double
-        Dim dDeltaRecharge As Double, dMeltOut As Double, dSoilRoom As Double, dBMT As Double, dSnowPack As Double, dSnowLiquid As Double, dTotalSoilWater As Double, dLayer1Fract As Double, dETLayer As Double
+        Dim dDeltaRecharge As Double, dMeltOut As Double, dSoilRoom As Double, dMelt As Double, dSnowPack As Double, dSnowLiquid As Double, dTotalSoilWater As Double, dLayerFract As Double, dETLayer As Double
         Dim dRunoff As Double, dFrozenRunoff As Double, dSnowEvap As Double, dAvgTemp As Double, dTMAXM As Double, dTMINM As Double, dPtday As Double, dRain As Double, dSnow As Double
         Dim dMoistureInput As Double, dInflow As Double, dSS As Double, dSGH As Double, dCumDepth As Double, dAET As Double, dCurrentDayDepartIndex As Double, dCurrentDayDepartBMIndex As Double
         Dim dNewTemp As Double, dCumSoilTemp As Double, dTopLayerDeltaMoistDepth As Double, dSumMoistInput As Double, dSumPt As Double, dSumPET As Double, dSumAW As Double, dSnowHold As Double
-        Dim dLayer1Fract_0_5 As Double, dST2 As Double, dRCIEP As Double, dStress As Double
+        Dim dDryLayerFract As Double, dDryETLayer As Double, dDryAET As Double, dStress As Double
         Dim iV As Int32, iL1 As Int32
         Dim iLayer As Int32  ' Counter for layer
         Dim iSoilLayer As Int32
+        Dim iPass As Int32
         Dim iBeginCheckStage As Int32, iPlantDay As Int32, iEndStage As Int32, iEndCheck As Int32, iBeginCheck As Int32
         Dim iSeasonEnd As Int32, iFrostCheck As Int32, iStageIndex As Int32, iDayCount As Int32
         Dim iStartLayer As Int32
@@ -524,21 +525,21 @@ Public Class PDI
             ' and no liquid leave a pack of 15, liquid 3 and a melt outflow of 2.
             dSnowHold = dSnowPack * 0.15
             dMeltOut = 0.0
-            dBMT = objMcKay.GetMcKayValue(CurrentDate.DayOfYear, dAvgTemp) 'McKay snow melt
+            dMelt = objMcKay.GetMcKayValue(CurrentDate.DayOfYear, dAvgTemp) 'McKay snow melt
 
             If dTMAXM < 0.0 Then
-                dBMT = 0.0
+                dMelt = 0.0
                 dSnowHold = 0.0
             End If
 
-            If dBMT >= dSnowPack Then
-                dBMT = dSnowPack
+            If dMelt >= dSnowPack Then
+                dMelt = dSnowPack
                 dSnowHold = 0.0
                 dSnowPack = 0.0
             Else
-                dSnowPack = dSnowPack - dBMT
+                dSnowPack = dSnowPack - dMelt
             End If
-            dSnowWater = dSnowLiquid + dBMT
+            dSnowWater = dSnowLiquid + dMelt
             If dSnowWater < dSnowHold Then
                 dSnowHold = dSnowWater
                 dMeltOut = 0.0
@@ -627,7 +628,7 @@ Public Class PDI
             End If
 
             dAET = 0.0
-            dRCIEP = 0.0
+            dDryAET = 0.0
             dSnowEvap = 0.0
             dDrainage = 0.0
             dRemPET = dPET
@@ -646,28 +647,28 @@ Public Class PDI
             End If
 
             dETLayer = 0.0
-            dST2 = 0.0
-            dLayer1Fract = 0.0
-            dLayer1Fract_0_5 = 0.0
+            dDryETLayer = 0.0
+            dLayerFract = 0.0
+            dDryLayerFract = 0.0
 
             ' Pass 0 draws today's actual ET from dSMW against the PET left after snow. Pass 1
-            ' draws from the shadow store dSMD against full PET; its total dRCIEP feeds
+            ' draws from the shadow store dSMD against full PET; its total dDryAET feeds
             ' dMonthDryAET and so the month's potential loss.
-            For iSoilLayer = 0 To 1 'two passes over the layers
+            For iPass = 0 To 1 'two passes over the layers
                 For iLayer = 0 To sStn.GetLayers() - 1
                     'First calculate the wetness of the soil (% full capacity)
-                    dLayer1Fract = dSMW(iLayer) / dMC(iLayer)
+                    dLayerFract = dSMW(iLayer) / dMC(iLayer)
 
-                    If iSoilLayer = 1 Then
-                        dLayer1Fract_0_5 = dSMD(iLayer) / dMC(iLayer)
+                    If iPass = 1 Then
+                        dDryLayerFract = dSMD(iLayer) / dMC(iLayer)
                     End If
 
-                    If dLayer1Fract > 1.0 Then
-                        dLayer1Fract = 1.0
+                    If dLayerFract > 1.0 Then
+                        dLayerFract = 1.0
                     End If
 
-                    If dLayer1Fract_0_5 > 1.0 Then
-                        dLayer1Fract_0_5 = 1.0
+                    If dDryLayerFract > 1.0 Then
+                        dDryLayerFract = 1.0
                     End If
 
                     dRootCoef(iLayer) = vwbObject.dKCoefRoot(iStageCounter, iLayer) 'root coefficient
@@ -675,7 +676,7 @@ Public Class PDI
                     If iStageCounter >= vwbObject.iKAdjustStage - 1 And iLayer <> 0 Then
                         For iV = 1 To iLayer
                             iL1 = iV - 1
-                            If iSoilLayer = 0 Then
+                            If iPass = 0 Then
                                 dRootCoef(iLayer) = dRootCoef(iLayer) + dRootCoef(iLayer) * dRootCoef(iL1) * (1.0 - (dSMW(iL1) / dMC(iL1)))
                             Else
                                 dRootCoef(iLayer) = dRootCoef(iLayer) + dRootCoef(iLayer) * dRootCoef(iL1) * (1.0 - (dSMD(iL1) / dMC(iL1)))
@@ -685,9 +686,9 @@ Public Class PDI
 
                     ' The index is floor(fraction*100) - 1, from -1 to 99; fraction 0.456 gives
                     ' 45. The Z tables need 100 entries, and a fraction under 0.01 gives Z = 0.
-                    iZIndex = CInt(Math.Floor(dLayer1Fract * 100.0)) - 1
-                    If iSoilLayer = 1 Then
-                        iZIndex = CInt(Math.Floor(dLayer1Fract_0_5 * 100.0)) - 1
+                    iZIndex = CInt(Math.Floor(dLayerFract * 100.0)) - 1
+                    If iPass = 1 Then
+                        iZIndex = CInt(Math.Floor(dDryLayerFract * 100.0)) - 1
                     End If
 
                     If iZIndex < 0 Then 'This happens when the soil layer is dry
@@ -704,23 +705,23 @@ Public Class PDI
                         dZValue = vwbObject.dZTable1(iZIndex)
                     End If
 
-                    If iSoilLayer = 0 Then
-                        dETLayer = (dLayer1Fract * dZValue * dRemPET * dRootCoef(iLayer))
+                    If iPass = 0 Then
+                        dETLayer = (dLayerFract * dZValue * dRemPET * dRootCoef(iLayer))
                         If dETLayer > dSMW(iLayer) Then
                             dETLayer = dSMW(iLayer)
                         End If
                         dST(iLayer) = dETLayer
                         dAET = dAET + dST(iLayer)
                     Else
-                        dST2 = dLayer1Fract_0_5 * dZValue * dPET * dRootCoef(iLayer)
-                        If dST2 > dSMD(iLayer) Then
-                            dST2 = dSMD(iLayer)
+                        dDryETLayer = dDryLayerFract * dZValue * dPET * dRootCoef(iLayer)
+                        If dDryETLayer > dSMD(iLayer) Then
+                            dDryETLayer = dSMD(iLayer)
                         End If
-                        dTL(iLayer) = dST2
-                        dRCIEP = dRCIEP + dTL(iLayer)
+                        dTL(iLayer) = dDryETLayer
+                        dDryAET = dDryAET + dTL(iLayer)
                     End If
                 Next iLayer
-            Next iSoilLayer
+            Next iPass
 
             dAET = dAET + dSnowEvap
 
@@ -893,7 +894,7 @@ Public Class PDI
 
             dMonthAET(iMonCount) = dMonthAET(iMonCount) + dAET
             dMonthRunoff(iMonCount) = dMonthRunoff(iMonCount) + (dRunoff + dFrozenRunoff)
-            dMonthDryAET(iMonCount) = dMonthDryAET(iMonCount) + (dRCIEP + dDrainage)
+            dMonthDryAET(iMonCount) = dMonthDryAET(iMonCount) + (dDryAET + dDrainage)
             dSumAW = dSumAW + dTotalSoilWater
             iDayCount = iDayCount + 1
 
